@@ -47,7 +47,7 @@ Public Class frmStatus
                 RunKrakUpload(My.Application.CommandLineArgs.Item(0))
                 ' The application ends as soon as the run returns, so in console mode nothing
                 ' waits for the close button.
-                Application.Exit()
+                Application.ExitThread()
             Else
                 Me.Show()
                 RunType = StartUpType.window
@@ -159,7 +159,7 @@ Public Class frmStatus
                 LoadServerConfigurationFromDisk(AppPath)
             Else
                 AppPath = My.Computer.FileSystem.CurrentDirectory
-                If CheckFileExist(AppPath & "\ServerConfiguration.cfg") = True Then
+                If CheckFileExist(AppPath & "\Serverconfiguration.cfg") = True Then
                     mydel.Invoke(0, "Henter", "konfigurations fil : " & AppPath & "\Serverconfiguration.cfg")
                     LoadServerConfigurationFromDisk(AppPath & "\Serverconfiguration.cfg")
                 Else

@@ -73,7 +73,7 @@ Public Class frmStatus
                 RunType = StartUpType.console
                 Me.WindowState = FormWindowState.Minimized
                 RunKrakUpload(My.Application.CommandLineArgs(0))
-                Application.Exit()
+                Application.ExitThread()
             Else
                 Me.Show()
                 RunType = StartUpType.window
@@ -166,9 +166,7 @@ Public Class frmStatus
                 LoadServerConfigurationFromDisk(AppPath)
             Else
                 AppPath = My.Computer.FileSystem.CurrentDirectory
-                ' Windows file names are case-insensitive, so "ServerConfiguration.cfg" and
-                ' "Serverconfiguration.cfg" name the same file.
-                If CheckFileExist(AppPath & "\ServerConfiguration.cfg") Then
+                If CheckFileExist(AppPath & "\Serverconfiguration.cfg") Then
                     MyUpdateProgress.Invoke(0, "Henter", "konfigurations fil : " & AppPath & "\Serverconfiguration.cfg")
                     LoadServerConfigurationFromDisk(AppPath & "\Serverconfiguration.cfg")
                 Else

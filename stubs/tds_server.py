@@ -115,7 +115,7 @@ def column_type(values):
         if isinstance(value, tuple):
             return value[0]
         if value is not None:
-            return {int: "bigint", float: "float", bool: "bit"}.get(type(value), "nvarchar")
+            return {int: "bigint", float: "float"}.get(type(value), "nvarchar")
     return "nvarchar"
 
 

@@ -10,7 +10,7 @@ Public Class DatabaseTests
         AddListing(101, True, 3)
         AddListing(102, True, 1)
         AddListing(103, False, 3)
-        Query("insert into Krak_Status (SagsNr, fejlbeskrivelse, statuskode) values (@p0, @p1, @p2)", "900", "Uploaded", 1)
+        AddStatus("900", "Uploaded", 1)
         Dim configuration As String = WriteConfiguration("krak.cfg")
 
         Run(program, configuration)
@@ -24,7 +24,7 @@ Public Class DatabaseTests
     Public Sub WrongDatabasePasswordLeavesTheStatusListAlone(ByVal program As String)
         StartDatabase()
         AddListing(101, True, 3)
-        Query("insert into Krak_Status (SagsNr, fejlbeskrivelse, statuskode) values (@p0, @p1, @p2)", "900", "Uploaded", 1)
+        AddStatus("900", "Uploaded", 1)
 
         Run(program, WriteConfiguration("krak.cfg", databasePassword:="wrong"))
 

@@ -130,6 +130,10 @@ Public MustInherit Class Harness
               61234567, 12345678, orNull("Åboulevarden"), sagsNr Mod 50, 8000, "Aarhus C", "hus" & sagsNr & ".jpg", urlTilVisning, active)
     End Sub
 
+    Public Sub AddStatus(ByVal sagsNr As String, ByVal fejlbeskrivelse As String, ByVal statuskode As Integer)
+        Query("insert into Krak_Status (SagsNr, fejlbeskrivelse, statuskode) values (@p0, @p1, @p2)", sagsNr, fejlbeskrivelse, statuskode)
+    End Sub
+
     ''' <summary>Krak_Status as "SagsNr=fejlbeskrivelse/statuskode;…", ordered by number.</summary>
     Public Function Status() As String
         Return String.Join(";", Query("select SagsNr, fejlbeskrivelse, statuskode from Krak_Status order by SagsNr").Rows.Cast(Of DataRow)().Select(Function(row) row(0) & "=" & row(1) & "/" & row(2)))

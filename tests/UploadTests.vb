@@ -15,8 +15,8 @@ Public Class UploadTests
         AddListing(102, True, 15)
         AddListing(103, True, ejendomsTypeOfBlank, blanks:=True)
         AddListing(104, False, 3)
-        Query("insert into Krak_Status (SagsNr, fejlbeskrivelse, statuskode) values (@p0, @p1, @p2)", "101", "Uploaded", 1)
-        Query("insert into Krak_Status (SagsNr, fejlbeskrivelse, statuskode) values (@p0, @p1, @p2)", "900", "Uploaded", 1)
+        AddStatus("101", "Uploaded", 1)
+        AddStatus("900", "Uploaded", 1)
     End Sub
 
     <Fact>

@@ -86,8 +86,6 @@ class Handler(BaseHTTPRequestHandler):
         self.send_response(status)
         self.send_header("Content-Type", content_type)
         self.send_header("Content-Length", str(len(data)))
-        # Mono's client now and then waits a minute for an answer on a kept-alive connection.
-        self.send_header("Connection", "close")
         self.end_headers()
         self.wfile.write(data)
 

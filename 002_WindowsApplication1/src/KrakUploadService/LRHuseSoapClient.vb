@@ -68,12 +68,27 @@ Namespace KrakUploadService
                                             ByVal hustype As Integer, ByVal kontantpris As Integer, ByVal udbetaling As Integer, ByVal bruttoYdelse As Integer, ByVal nettoYdelse As Integer, ByVal boligAreal As Integer, ByVal grundAreal As Integer, ByVal introTekst As String, ByVal utmX As Double, ByVal utmY As Double) As String
             Dim request As New CreateOrUpdateHouseRequest With {.userID = userID, .username = username, .password = password, .sagsNr = sagsNr, .picture = picture, .urlTilVisning = urlTilVisning, .vejnavn = vejnavn, .husnr = husnr, .postnr = postnr, .postdistrikt = postdistrikt, _
                 .hustype = hustype, .kontantpris = kontantpris, .udbetaling = udbetaling, .bruttoYdelse = bruttoYdelse, .nettoYdelse = nettoYdelse, .boligAreal = boligAreal, .grundAreal = grundAreal, .introTekst = introTekst, .utmX = utmX, .utmY = utmY}
-            Return MyBase.Channel.CreateOrUpdateHouse(request).CreateOrUpdateHouseResult
+            Return WithoutWindowContext(Function() MyBase.Channel.CreateOrUpdateHouse(request).CreateOrUpdateHouseResult)
         End Function
 
         Public Function DeleteHouse(ByVal userID As String, ByVal username As String, ByVal password As String, ByVal sagsNr As String) As String
             Dim request As New DeleteHouseRequest With {.userID = userID, .username = username, .password = password, .sagsNr = sagsNr}
-            Return MyBase.Channel.DeleteHouse(request).DeleteHouseResult
+            Return WithoutWindowContext(Function() MyBase.Channel.DeleteHouse(request).DeleteHouseResult)
+        End Function
+
+        ''' <summary>
+        ''' Mono's channel can post its completion to the caller's synchronization context. Called from
+        ''' the window's thread, which blocks waiting for that completion, the call then hangs until its
+        ''' timeout, so it runs without that context.
+        ''' </summary>
+        Private Shared Function WithoutWindowContext(ByVal serviceCall As Func(Of String)) As String
+            Dim context As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
+            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+            Try
+                Return serviceCall()
+            Finally
+                System.Threading.SynchronizationContext.SetSynchronizationContext(context)
+            End Try
         End Function
     End Class
 

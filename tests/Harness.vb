@@ -126,7 +126,7 @@ Public MustInherit Class Harness
         Dim orNull = Function(value As Object) If(blanks, Nothing, value)
         Query("insert into Krak_Upload (MaeglerID, mglKaede, Sagsnummer, SagsNr, KontantPris, Udbetaling, BoligAreal, EjendomsType, IntroTekst, UTMKoordinatX, UTMKoordinatY, Vejnavn, Husnummer, Postnummer, Postdistrikt, Picture, UrlTilVisning, AktivPaaKrak) " &
               "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17)",
-              orNull(7), orNull("Kæden"), CStr(sagsNr), sagsNr, orNull(sagsNr * 1000), orNull(sagsNr * 100), orNull(120), ejendomsType, orNull("Hus nr " & sagsNr),
+              orNull(7), orNull("Kæden"), CStr(sagsNr), sagsNr, orNull(sagsNr * 1000), orNull(sagsNr * 100), orNull(120), ejendomsType, orNull("Hus nr " & sagsNr & " & have + kælder = 100%"),
               61234567, 12345678, orNull("Åboulevarden"), sagsNr Mod 50, 8000, "Aarhus C", "hus" & sagsNr & ".jpg", urlTilVisning, active)
     End Sub
 

@@ -30,6 +30,15 @@ Public Class StartTests
         Assert.Equal("Error no Konfiguration", Run(program, Path.Combine(Folder, "missing.cfg")))
     End Sub
 
+    <Fact>
+    Public Sub UnattendedWithAFieldMissingFromTheConfigurationPrintsTheError()
+        Dim configuration As String = WriteConfiguration("krak.cfg")
+        Dim document As XDocument = XDocument.Load(configuration)
+        document.Root.Element("KrakUploadUrl").Remove()
+        document.Save(configuration)
+        Assert.StartsWith("Error ", Run(WebPost, configuration))
+    End Sub
+
     <Theory, InlineData(WebPost), InlineData(Soap)>
     Public Sub WindowModeRunsWithTheConfigurationInTheCurrentFolder(ByVal program As String)
         StartDatabase()

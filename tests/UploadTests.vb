@@ -33,6 +33,7 @@ Public Class UploadTests
         Assert.Equal(CStr(61234567 / 100), stored("102")("UTMKoordinatX"))
         Assert.Equal(CStr(12345678 / 100), stored("102")("UTMKoordinatY"))
         Assert.Equal("Åboulevarden", stored("102")("Vejnavn"))
+        Assert.Equal("Hus nr 102 & have + kælder = 100%", stored("102")("IntroTekst"))
         Assert.Equal("1", stored("103")("EjendomsType"))
         Assert.Equal("0", stored("103")("KontantPris"))
         Assert.Equal("", stored("103")("IntroTekst"))

@@ -126,14 +126,11 @@ Module SQLModule
             ' The string is stored before Open, so a failed test still leaves it in place even
             ' though False is returned. Connect Timeout is 20 seconds, and the pool keeps at least
             ' 10 connections after first use.
-            mConnectionsString = "user id=" & dbUsername & ";password=" & _
-                dbPassword & ";initial catalog=" & dbDatabaseName & ";data source=" & _
-                dbServer & ";Connect Timeout=20;min pool size=10;max pool size=100"
+            mConnectionsString = (New SqlConnectionStringBuilder With {.UserID = dbUsername, .Password = dbPassword, _
+                .InitialCatalog = dbDatabaseName, .DataSource = dbServer, .ConnectTimeout = 20, .MinPoolSize = 10, .MaxPoolSize = 100}).ConnectionString
 
 
-            ConnEvents.ConnectionString = "user id=" & dbUsername & ";password=" & _
-                dbPassword & ";initial catalog=" & dbDatabaseName & ";data source=" & _
-                dbServer & ";Connect Timeout=20;min pool size=10;max pool size=100"
+            ConnEvents.ConnectionString = mConnectionsString
 
             ' Opening here tests the login; this connection stays open and is not used by the
             ' queries.
@@ -297,7 +294,7 @@ Module SQLModule
             ' Finally runs after the Return above as well, so the connection is closed on every
             ' path.
             HentDataAdapter = Nothing
-            sqlConnection1.Close()
+            If Not IsNothing(sqlConnection1) Then sqlConnection1.Close()
         End Try
 
     End Function
@@ -357,7 +354,7 @@ Module SQLModule
         Finally
 
             HentDataAdapter = Nothing
-            sqlConnection1.Close()
+            If Not IsNothing(sqlConnection1) Then sqlConnection1.Close()
         End Try
 
     End Function

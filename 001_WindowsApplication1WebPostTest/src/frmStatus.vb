@@ -52,8 +52,8 @@ Public Class frmStatus
                 Me.Show()
                 RunType = StartUpType.window
                 ' The close button stays disabled during the run. The finishing and failure
-                ' branches of RunKrakUpload enable it again, but an exception caught at the end of
-                ' that method does not.
+                ' branches of RunKrakUpload enable it again, and so does an exception caught at the
+                ' end of that method.
                 cmdLuk.Enabled = False
                 ' RunKrakUpload runs on the UI thread inside Load, so the window only repaints
                 ' through the explicit Refresh calls in InitProgress and Progress.
@@ -89,12 +89,12 @@ Public Class frmStatus
     ''' reports that case.
     ''' </summary>
     Public Sub LoadServerConfigurationFromDisk(ByRef mypath As String)
+        Dim fs As FileStream = Nothing
         Try
 
 
             ' Performs the typical pattern for de-serializing a class from the file system
             If File.Exists(mypath) Then
-                Dim fs As FileStream
                 Dim s As XmlSerializer
                 Dim newsettings As ServerConfiguration
                 s = New XmlSerializer(GetType(ServerConfiguration))      ' Serializer class which knows how to process the configuration
@@ -110,6 +110,7 @@ Public Class frmStatus
                 MsgBox("kan ikke finde konfigurations fil")
             End If
         Catch ex As Exception
+            If Not IsNothing(fs) Then fs.Close()
             If RunType = StartUpType.window Then
                 MsgBox("fejl ved læsning af konfiguratoins fil " & ex.Message)
 
@@ -325,7 +326,12 @@ Public Class frmStatus
             End If
 
         Catch ex As Exception
-
+            If RunType = StartUpType.window Then
+                mydel.Invoke(0, "Fejl ved Krak upload", ex.Message)
+                cmdLuk.Enabled = True
+            Else
+                Console.Write("Error " & ex.Message)
+            End If
         End Try
 
 
@@ -379,13 +385,13 @@ Public Class frmStatus
                 PostDataBuilder.Append("mglDebitorNr=" & "&")
             End If
             If Not IsDBNull(row(2)) Then
-                PostDataBuilder.Append("mglKaede=" & row(2) & "&")
+                PostDataBuilder.Append("mglKaede=" & HttpUtility.UrlEncode(CStr(row(2)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("mglKaede=" & "&")
             End If
 
             If Not IsDBNull(row(3)) Then
-                PostDataBuilder.Append("Sagsnummer=" & row(3) & "&")
+                PostDataBuilder.Append("Sagsnummer=" & HttpUtility.UrlEncode(CStr(row(3)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("Sagsnummer=" & "&")
             End If
@@ -457,7 +463,7 @@ Public Class frmStatus
             End If
 
             If Not IsDBNull(row(15)) Then
-                PostDataBuilder.Append("IntroTekst=" & row(15) & "&")
+                PostDataBuilder.Append("IntroTekst=" & HttpUtility.UrlEncode(CStr(row(15)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("IntroTekst=" & "&")
             End If
@@ -491,7 +497,7 @@ Public Class frmStatus
                 PostDataBuilder.Append("KrakHusNr=0&")
             End If
             If Not IsDBNull(row(20)) Then
-                PostDataBuilder.Append("Vejnavn=" & row(20) & "&")
+                PostDataBuilder.Append("Vejnavn=" & HttpUtility.UrlEncode(CStr(row(20)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("Vejnavn=" & "&")
             End If
@@ -503,25 +509,25 @@ Public Class frmStatus
             End If
 
             If Not IsDBNull(row(22)) Then
-                PostDataBuilder.Append("Husbogstav=" & row(22) & "&")
+                PostDataBuilder.Append("Husbogstav=" & HttpUtility.UrlEncode(CStr(row(22)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("Husbogstav=" & "&")
             End If
 
             If Not IsDBNull(row(23)) Then
-                PostDataBuilder.Append("EjdAdrSide=" & row(23) & "&")
+                PostDataBuilder.Append("EjdAdrSide=" & HttpUtility.UrlEncode(CStr(row(23)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("EjdAdrSide=" & "&")
             End If
 
             If Not IsDBNull(row(24)) Then
-                PostDataBuilder.Append("EjdAdrEtage=" & row(24) & "&")
+                PostDataBuilder.Append("EjdAdrEtage=" & HttpUtility.UrlEncode(CStr(row(24)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("EjdAdrEtage=" & "&")
             End If
 
             If Not IsDBNull(row(25)) Then
-                PostDataBuilder.Append("EjdAdrStednavn=" & row(25) & "&")
+                PostDataBuilder.Append("EjdAdrStednavn=" & HttpUtility.UrlEncode(CStr(row(25)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("EjdAdrStednavn=" & "&")
             End If
@@ -532,14 +538,14 @@ Public Class frmStatus
             End If
 
             If Not IsDBNull(row(27)) Then
-                PostDataBuilder.Append("Postdistrikt=" & row(27) & "&")
+                PostDataBuilder.Append("Postdistrikt=" & HttpUtility.UrlEncode(CStr(row(27)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostDataBuilder.Append("Postdistrikt=" & "&")
             End If
 
             If Not IsDBNull(row(28)) Then
                 ' This is the last field, so no trailing ampersand is added.
-                PostDataBuilder.Append("Picture=" & row(28) & "")
+                PostDataBuilder.Append("Picture=" & HttpUtility.UrlEncode(CStr(row(28)), Encoding.GetEncoding("ISO-8859-1")) & "")
             Else
                 PostDataBuilder.Append("Picture=" & "")
             End If
@@ -577,8 +583,8 @@ Public Class frmStatus
     ''' returns Object, holding True or False.
     ''' </summary>
     Public Function SaveServerConfigurationToDisk(ByRef mypath As String, ByRef mySettings As ServerConfiguration)
+        Dim fs As FileStream = Nothing
         Try
-            Dim fs As FileStream
             Dim s As XmlSerializer
             s = New XmlSerializer(GetType(ServerConfiguration))        '    ''' Serializer class which lets XML hand
             fs = New FileStream(mypath, FileMode.Create)               '    ''' FileStream into which to save the XML
@@ -588,6 +594,7 @@ Public Class frmStatus
             s = Nothing
             Return True
         Catch ex As Exception
+            If Not IsNothing(fs) Then fs.Close()
             Return False
         End Try
     End Function
@@ -615,8 +622,8 @@ Public Class frmStatus
             PostDataBuilder.Append("MaeglerID=9999&")
             PostDataBuilder.Append("mglDebitorNr=9999&")
             PostDataBuilder.Append("mglKaede=INGEN&")
-            PostDataBuilder.Append("Sagsnummer=" & Sagsnummer & "&")
-            PostDataBuilder.Append("SagsNr=" & Sagsnummer & "&")
+            PostDataBuilder.Append("Sagsnummer=" & HttpUtility.UrlEncode(Sagsnummer, Encoding.GetEncoding("ISO-8859-1")) & "&")
+            PostDataBuilder.Append("SagsNr=" & HttpUtility.UrlEncode(Sagsnummer, Encoding.GetEncoding("ISO-8859-1")) & "&")
             PostDataBuilder.Append("Slet=TRUE&")
             PostDataBuilder.Append("KontantPris=" & "0" & "&")
             PostDataBuilder.Append("Udbetaling=" & "0" & "&")

@@ -101,10 +101,9 @@ Module SQLModule
             If ConnEvents.State = ConnectionState.Open Then ConnEvents.Close()
             ' With min pool size=10 the pool keeps at least ten connections once this string is
             ' first used. Connect Timeout is in seconds.
-            mConnectionsString = "user id=" & dbUsername & ";password=" & dbPassword & ";initial catalog=" & dbDatabaseName & _
-                               ";data source=" & dbServer & ";Connect Timeout=20;min pool size=10;max pool size=100"
-            ConnEvents.ConnectionString = "user id=" & dbUsername & ";password=" & dbPassword & ";initial catalog=" & dbDatabaseName & _
-                               ";data source=" & dbServer & ";Connect Timeout=20;min pool size=10;max pool size=100"
+            mConnectionsString = (New SqlClient.SqlConnectionStringBuilder With {.UserID = dbUsername, .Password = dbPassword, .InitialCatalog = dbDatabaseName, _
+                               .DataSource = dbServer, .ConnectTimeout = 20, .MinPoolSize = 10, .MaxPoolSize = 100}).ConnectionString
+            ConnEvents.ConnectionString = mConnectionsString
             ConnEvents.Open()
             mDBConnectionState = True
             Return True
@@ -229,7 +228,7 @@ Module SQLModule
             Return False
         Finally
             mySqlDataAdapater = Nothing
-            mySqlConnection.Close()
+            If Not IsNothing(mySqlConnection) Then mySqlConnection.Close()
         End Try
     End Function
 
@@ -278,7 +277,7 @@ Module SQLModule
             Return False
         Finally
             mySqlDataAdapater = Nothing
-            mySqlConnection.Close()
+            If Not IsNothing(mySqlConnection) Then mySqlConnection.Close()
         End Try
 
     End Function

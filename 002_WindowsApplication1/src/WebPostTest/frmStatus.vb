@@ -110,7 +110,7 @@ Public Class frmStatus
     Public Sub LoadServerConfigurationFromDisk(ByRef mypath As String)
         Dim MyConfig As ServerConfiguration
         Dim mySerializer As System.Xml.Serialization.XmlSerializer
-        Dim myFilestream As System.IO.FileStream
+        Dim myFilestream As System.IO.FileStream = Nothing
         Try
             If System.IO.File.Exists(mypath) Then
 
@@ -132,6 +132,7 @@ Public Class frmStatus
                 MsgBox("kan ikke finde konfigurations fil")
             End If
         Catch ex As Exception
+            If Not IsNothing(myFilestream) Then myFilestream.Close()
             If RunType = StartUpType.window Then
                 MsgBox("fejl ved læsning af konfiguratoins fil " & ex.Message)
             End If
@@ -194,8 +195,7 @@ Public Class frmStatus
             If Not IsNothing(Configuration) Then
                 ' All four fields must be non-empty; DSN_Servername is not checked. "And"
                 ' evaluates every operand. A field missing from the file deserializes as Nothing,
-                ' its .Length then throws, and the outer Catch ends the run silently with cmdLuk
-                ' still disabled in window mode.
+                ' its .Length then throws, and the outer Catch ends the run with the error.
                 If Configuration.DSN_DatabaseName.Length > 0 And Configuration.DSN_Password.Length > 0 And Configuration.DSN_Username.Length > 0 And _
                 Configuration.KrakUploadUrl.Length > 0 Then
                     If InitDB(Configuration.DSN_Username, Configuration.DSN_Password, Configuration.DSN_Servername, Configuration.DSN_DatabaseName) Then
@@ -308,7 +308,12 @@ Public Class frmStatus
             End If
 
         Catch ex As Exception
-
+            If RunType = StartUpType.window Then
+                UpdateProgress(0, "Fejl ved Krak upload", ex.Message)
+                cmdLuk.Enabled = True
+            Else
+                Console.Write("Error " & ex.Message)
+            End If
         End Try
     End Sub
 
@@ -318,7 +323,7 @@ Public Class frmStatus
     ''' </summary>
     Public Function SaveServerConfigurationToDisk(ByRef mypath As String, ByRef mySettings As ServerConfiguration)
         Dim mySerializer As System.Xml.Serialization.XmlSerializer
-        Dim myFilesteam As System.IO.FileStream
+        Dim myFilesteam As System.IO.FileStream = Nothing
         Try
             ' Create an instance of the XmlSerializer specifying the type.
             mySerializer = New System.Xml.Serialization.XmlSerializer(GetType(ServerConfiguration))
@@ -330,6 +335,7 @@ Public Class frmStatus
             mySerializer = Nothing
             Return True
         Catch ex As Exception
+            If Not IsNothing(myFilesteam) Then myFilesteam.Close()
             Return False
         End Try
 
@@ -340,15 +346,17 @@ Public Class frmStatus
     ''' not inspected.
     ''' </summary>
     Public Function SletKrakHusTorsalinIT(ByVal Sagsnummer As String) As Boolean
+        Dim krakupload As KrakUploadService.LRHuseSoapClient = Nothing
         Try
 
-            Dim krakupload As KrakUploadService.LRHuseSoapClient
             krakupload = New KrakUploadService.LRHuseSoapClient()
             Dim SletAction As String
             SletAction = krakupload.DeleteHouse(Configuration.KrakUserID, Configuration.KrakUsername, Configuration.KrakPassword, Sagsnummer)
+            krakupload.Close()
             Return True
 
         Catch ex As Exception
+            If Not IsNothing(krakupload) Then krakupload.Abort()
             Debug.WriteLine("Error in SletKrakHusTorsalinIT " & ex.Message)
             Return False
         End Try
@@ -380,8 +388,8 @@ Public Class frmStatus
             PostString.Append("MaeglerID=9999&")
             PostString.Append("mglDebitorNr=9999&")
             PostString.Append("mglKaede=INGEN&")
-            PostString.Append("Sagsnummer=" & Sagsnummer & "&")
-            PostString.Append("SagsNr=" & Sagsnummer & "&")
+            PostString.Append("Sagsnummer=" & HttpUtility.UrlEncode(Sagsnummer, Encoding.GetEncoding("ISO-8859-1")) & "&")
+            PostString.Append("SagsNr=" & HttpUtility.UrlEncode(Sagsnummer, Encoding.GetEncoding("ISO-8859-1")) & "&")
             PostString.Append("Slet=TRUE&")
             PostString.Append("KontantPris=0&")
             PostString.Append("Udbetaling=0&")
@@ -476,12 +484,12 @@ Public Class frmStatus
                 PostString.Append("mglDebitorNr=" & "&")
             End If
             If Not IsDBNull(row(2)) Then
-                PostString.Append("mglKaede=" & CStr(row(2)) & "&")
+                PostString.Append("mglKaede=" & HttpUtility.UrlEncode(CStr(row(2)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("mglKaede=" & "&")
             End If
             If Not IsDBNull(row(3)) Then
-                PostString.Append("Sagsnummer=" & CStr(row(3)) & "&")
+                PostString.Append("Sagsnummer=" & HttpUtility.UrlEncode(CStr(row(3)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("Sagsnummer=" & "&")
             End If
@@ -544,7 +552,7 @@ Public Class frmStatus
             End If
 
             If Not IsDBNull(row(15)) Then
-                PostString.Append("IntroTekst=" & CStr(row(15)) & "&")
+                PostString.Append("IntroTekst=" & HttpUtility.UrlEncode(CStr(row(15)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("IntroTekst=" & "&")
             End If
@@ -572,7 +580,7 @@ Public Class frmStatus
                 PostString.Append("KrakHusNr=0&")
             End If
             If Not IsDBNull(row(20)) Then
-                PostString.Append("Vejnavn=" & CStr(row(20)) & "&")
+                PostString.Append("Vejnavn=" & HttpUtility.UrlEncode(CStr(row(20)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("Vejnavn=" & "&")
             End If
@@ -582,22 +590,22 @@ Public Class frmStatus
                 PostString.Append("Husnummer=" & "&")
             End If
             If Not IsDBNull(row(22)) Then
-                PostString.Append("Husbogstav=" & CStr(row(22)) & "&")
+                PostString.Append("Husbogstav=" & HttpUtility.UrlEncode(CStr(row(22)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("Husbogstav=" & "&")
             End If
             If Not IsDBNull(row(23)) Then
-                PostString.Append("EjdAdrSide=" & CStr(row(23)) & "&")
+                PostString.Append("EjdAdrSide=" & HttpUtility.UrlEncode(CStr(row(23)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("EjdAdrSide=" & "&")
             End If
             If Not IsDBNull(row(24)) Then
-                PostString.Append("EjdAdrEtage=" & CStr(row(24)) & "&")
+                PostString.Append("EjdAdrEtage=" & HttpUtility.UrlEncode(CStr(row(24)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("EjdAdrEtage=" & "&")
             End If
             If Not IsDBNull(row(25)) Then
-                PostString.Append("EjdAdrStednavn=" & CStr(row(25)) & "&")
+                PostString.Append("EjdAdrStednavn=" & HttpUtility.UrlEncode(CStr(row(25)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("EjdAdrStednavn=" & "&")
             End If
@@ -607,12 +615,12 @@ Public Class frmStatus
                 PostString.Append("Postnummer=" & "&")
             End If
             If Not IsDBNull(row(27)) Then
-                PostString.Append("Postdistrikt=" & CStr(row(27)) & "&")
+                PostString.Append("Postdistrikt=" & HttpUtility.UrlEncode(CStr(row(27)), Encoding.GetEncoding("ISO-8859-1")) & "&")
             Else
                 PostString.Append("Postdistrikt=" & "&")
             End If
             If Not IsDBNull(row(28)) Then
-                PostString.Append("Picture=" & CStr(row(28)))
+                PostString.Append("Picture=" & HttpUtility.UrlEncode(CStr(row(28)), Encoding.GetEncoding("ISO-8859-1")))
             Else
                 PostString.Append("Picture=")
             End If
@@ -648,8 +656,8 @@ Public Class frmStatus
     ''' to an empty string instead.
     ''' </summary>
     Function UploadKrakTorsalinIT(ByVal row As DataRow) As Boolean
+        Dim krakupload As KrakUploadService.LRHuseSoapClient = Nothing
         Try
-            Dim krakupload As KrakUploadService.LRHuseSoapClient
             krakupload = New KrakUploadService.LRHuseSoapClient()
             Dim TorsalinItVerdi As String = ""
 
@@ -713,10 +721,11 @@ Public Class frmStatus
             ' 612345.67.
             TorsalinItVerdi = krakupload.CreateOrUpdateHouse(Configuration.KrakUserID, Configuration.KrakUsername, Configuration.KrakPassword, CStr(row(3)), CStr(row(28)), URLTilVisning, VejNavn, CInt(row(21)), CInt(row(26)), CStr(row(27)), convertedHustype, _
                                                           KontantPris, Udbetaling, BruttoYdelse, NettoYdelse, BoligAreal, GrundAreal, IntroTekst, CDbl(row(16) / 100), CDbl(row(17) / 100))
-
+            krakupload.Close()
 
             Return True
         Catch ex As Exception
+            If Not IsNothing(krakupload) Then krakupload.Abort()
             Return False
         End Try
     End Function

@@ -14,8 +14,8 @@ Imports Xunit
 Public MustInherit Class Harness
     Implements IDisposable
 
-    Public Const WebPost As String = "001_WindowsApplication1WebPostTest/src/bin/{0}/net48/WindowsApplication1WebPostTest.exe"
-    Public Const Soap As String = "002_WindowsApplication1/src/bin/{0}/net48/WindowsApplication1.exe"
+    Public Const WebPost As String = "src/WindowsApplication1WebPostTest/bin/{0}/net48/WindowsApplication1WebPostTest.exe"
+    Public Const Soap As String = "src/WindowsApplication1/bin/{0}/net48/WindowsApplication1.exe"
 
     Private Shared ReadOnly Output As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
     Private Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(Output, "..", "..", ".."))

@@ -168,11 +168,11 @@ Public Class frmStatus
                     ' the run stops. No upload happens on this call.
                     Configuration = New ServerConfiguration
                     With Configuration
-                        .DSN_DatabaseName = CStr(" ")
-                        .DSN_Password = CStr(" ")
-                        .DSN_Servername = CStr(" ")
-                        .DSN_Username = CStr(" ")
-                        .KrakUploadUrl = CStr(" ")
+                        .DSN_DatabaseName = " "
+                        .DSN_Password = " "
+                        .DSN_Servername = " "
+                        .DSN_Username = " "
+                        .KrakUploadUrl = " "
                     End With
                     SaveServerConfigurationToDisk(AppPath & "\Serverconfiguration.cfg", Configuration)
                     mydel.Invoke(0, "Ingen konfigurations fil", "Ny konfigurations fil oprettet " & AppPath & "\Serverconfiguration.cfg")
@@ -641,7 +641,7 @@ Public Class frmStatus
             PostDataBuilder.Append("KrakVejNr=" & "0" & "&")
             PostDataBuilder.Append("KrakHusNr=" & "0" & "&")
             PostDataBuilder.Append("Vejnavn=" & "&")
-            PostDataBuilder.Append("Husnummer=" & CStr("0") & "&")
+            PostDataBuilder.Append("Husnummer=" & "0" & "&")
             PostDataBuilder.Append("Husbogstav=" & "&")
             PostDataBuilder.Append("EjdAdrSide=" & "&")
             PostDataBuilder.Append("EjdAdrEtage=" & "&")

@@ -69,7 +69,6 @@ Module SQLModule
         Dim myHentDataFraDB As New DataSet
         Dim HentDataAdapter As SqlDataAdapter
         Dim HentCommand As SqlCommand
-        Dim mySagsStatuslisteFraDB As New ArrayList
 
         sqlConnection1 = Nothing
 
@@ -153,9 +152,7 @@ Module SQLModule
 
         Dim sqlstring As String = Nothing
         Dim sqlConnection1 As SqlConnection
-        Dim myHentDataFraDB As New DataSet
         Dim HentCommand As SqlCommand
-        Dim mySagsStatuslisteFraDB As New ArrayList
 
         sqlConnection1 = Nothing
 
@@ -202,7 +199,6 @@ Module SQLModule
 
         Dim sqlstring As String = Nothing
         Dim sqlConnection1 As SqlConnection
-        Dim myHentDataFraDB As New DataSet
         Dim HentCommand As SqlCommand
 
         sqlConnection1 = Nothing
@@ -247,7 +243,6 @@ Module SQLModule
         Dim myHentDataFraDB As New DataSet
         Dim HentDataAdapter As New SqlDataAdapter
         Dim HentCommand As SqlCommand
-        Dim mySagsStatuslisteFraDB As New ArrayList
 
         sqlConnection1 = Nothing
 
@@ -311,7 +306,6 @@ Module SQLModule
         Dim myHentDataFraDB As New DataSet
         Dim HentDataAdapter As New SqlDataAdapter
         Dim HentCommand As SqlCommand
-        Dim mySagsStatuslisteFraDB As New ArrayList
 
         sqlConnection1 = Nothing
 
@@ -367,9 +361,7 @@ Module SQLModule
 
         Dim sqlstring As String = Nothing
         Dim sqlConnection1 As SqlConnection
-        Dim myHentDataFraDB As New DataSet
         Dim HentCommand As SqlCommand
-        Dim mySagsStatuslisteFraDB As New ArrayList
 
         sqlConnection1 = Nothing
 

@@ -207,7 +207,6 @@ Public Class frmStatus
                                 If DsKrakData.Tables(0).Rows.Count > 0 Then
 
                                     If RunType = StartUpType.window Then
-                                        Dim InitProgressDelcall As New InitProgressDelegate(AddressOf InitProgress)
                                         InitProgress(DsKrakData.Tables(0).Rows.Count)
                                     End If
 
@@ -260,7 +259,6 @@ Public Class frmStatus
                             If DsHuse.Tables.Count > 0 Then
                                 If DsHuse.Tables(0).Rows.Count > 0 Then
                                     If RunType = StartUpType.window Then
-                                        Dim InitProgressDelcall As New InitProgressDelegate(AddressOf InitProgress)
                                         InitProgress(DsHuse.Tables(0).Rows.Count)
                                     End If
 

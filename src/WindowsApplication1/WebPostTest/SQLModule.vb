@@ -61,7 +61,6 @@ Module SQLModule
         Dim ds As New DataSet
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
-        Dim tjekList As New ArrayList
 
         Try
             sqlCommand = "SELECT Sagsnr from Krak_Status"
@@ -120,10 +119,8 @@ Module SQLModule
     Public Function InsertSagsNummerIStatusListe(ByVal SagsNummer As String, ByVal StatusBeskrivelse As String, _
                                                  ByVal Fejlkode As Module1.FejlType) As Boolean
         Dim sqlCommand As String = Nothing
-        Dim ds As New DataSet
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
-        Dim tjekList As New ArrayList
         Try
             ' Fejlkode is concatenated as its numeric value, so UploadSuccess writes statuskode 1.
             sqlCommand = "insert into Krak_Status (SagsNr, fejlbeskrivelse,statuskode) values (" & _
@@ -156,7 +153,6 @@ Module SQLModule
     ''' </summary>
     Public Function SletSagsNummerIStatusListe(ByVal Sagsnummer As String) As Boolean
         Dim sqlCommand As String = Nothing
-        Dim ds As New DataSet
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
 
@@ -192,7 +188,6 @@ Module SQLModule
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
         Dim mySqlDataAdapater As New SqlClient.SqlDataAdapter
-        Dim tjekList As New ArrayList
 
         Try
             sqlCommand = "SELECT SagsNr from Krak_Upload where SagsNr = @SagsNr and AktivPaaKrak = 1"
@@ -242,7 +237,6 @@ Module SQLModule
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
         Dim mySqlDataAdapater As New SqlClient.SqlDataAdapter
-        Dim tjekList As New ArrayList
 
         Try
             sqlCommand = "SELECT SagsNr from Krak_Status where SagsNr = @SagsNr"
@@ -289,10 +283,8 @@ Module SQLModule
     Public Function UpdateSagsNummerIStatusListe(ByVal SagsNummer As String, ByVal StatusBeskrivelse As String, _
                                                  ByVal Fejlkode As Module1.FejlType) As Boolean
         Dim sqlCommand As String = Nothing
-        Dim ds As New DataSet
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
-        Dim tjekList As New ArrayList
         Try
             sqlCommand = "Update Krak_Status set fejlbeskrivelse = " & _
                         "@Fejlbeskrivelse, statuskode = " & Fejlkode & " where Sagsnr = @SagsNr"

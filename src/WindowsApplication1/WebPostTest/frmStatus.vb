@@ -207,9 +207,7 @@ Public Class frmStatus
                         DSkrakdata = HentKrakdataFraDB()
                         dSKrakstatus = HentKrakStatusListeFraDB()
                         If Not IsNothing(DSkrakdata) AndAlso DSkrakdata.Tables.Count > 0 AndAlso DSkrakdata.Tables(0).Rows.Count > 0 Then
-                            Dim MyInitProgress As InitProgressDelegate
                             If RunType = StartUpType.window Then
-                                MyInitProgress = New InitProgressDelegate(AddressOf InitProgress)
                                 InitProgress(DSkrakdata.Tables(0).Rows.Count)
                             End If
                             Dim Index As Integer
@@ -248,9 +246,7 @@ Public Class frmStatus
                             ' below.
                             Dim Index As Integer
                             If dSKrakstatus.Tables.Count > 0 AndAlso dSKrakstatus.Tables(0).Rows.Count > 0 Then
-                                Dim MyInitProgress As InitProgressDelegate
                                 If RunType = StartUpType.window Then
-                                    MyInitProgress = New InitProgressDelegate(AddressOf InitProgress)
                                     InitProgress(dSKrakstatus.Tables(0).Rows.Count)
                                 End If
                                 For Each row As DataRow In dSKrakstatus.Tables(0).Rows

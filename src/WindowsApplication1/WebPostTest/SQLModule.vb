@@ -39,11 +39,11 @@ Module SQLModule
             ' returns Nothing.
             mySqlConnection.Open()
             Dim mySqlCommand As New SqlClient.SqlCommand(sqlCommand, mySqlConnection)
-            Dim mySqlDataAdapater As New SqlClient.SqlDataAdapter
-            mySqlDataAdapater.SelectCommand = mySqlCommand
-            mySqlDataAdapater.Fill(ds)
+            Dim mySqlDataAdapter As New SqlClient.SqlDataAdapter
+            mySqlDataAdapter.SelectCommand = mySqlCommand
+            mySqlDataAdapter.Fill(ds)
 
-            mySqlDataAdapater = Nothing
+            mySqlDataAdapter = Nothing
             mySqlConnection.Close()
             Return ds
         Catch ex As Exception
@@ -73,10 +73,10 @@ Module SQLModule
 
             mySqlConnection.Open()
             Dim mySqlCommand As New SqlClient.SqlCommand(sqlCommand, mySqlConnection)
-            Dim mySqlDataAdapater As New SqlClient.SqlDataAdapter
-            mySqlDataAdapater.SelectCommand = mySqlCommand
-            mySqlDataAdapater.Fill(ds)
-            mySqlDataAdapater = Nothing
+            Dim mySqlDataAdapter As New SqlClient.SqlDataAdapter
+            mySqlDataAdapter.SelectCommand = mySqlCommand
+            mySqlDataAdapter.Fill(ds)
+            mySqlDataAdapter = Nothing
             mySqlConnection.Close()
             Return ds
         Catch ex As Exception
@@ -187,7 +187,7 @@ Module SQLModule
         Dim ds As New DataSet
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
-        Dim mySqlDataAdapater As New SqlClient.SqlDataAdapter
+        Dim mySqlDataAdapter As New SqlClient.SqlDataAdapter
 
         Try
             sqlCommand = "SELECT SagsNr from Krak_Upload where SagsNr = @SagsNr and AktivPaaKrak = 1"
@@ -201,16 +201,16 @@ Module SQLModule
 
             Dim mySqlCommand As New SqlClient.SqlCommand(sqlCommand, mySqlConnection)
             mySqlCommand.Parameters.AddWithValue("@SagsNr", If(SagsNummer, ""))
-            mySqlDataAdapater.SelectCommand = mySqlCommand
-            mySqlDataAdapater.Fill(ds)
+            mySqlDataAdapter.SelectCommand = mySqlCommand
+            mySqlDataAdapter.Fill(ds)
 
             ' No matching row, or several matching rows, give False.
             If ds.Tables.Count = 1 Then
                 If ds.Tables(0).Rows.Count = 1 Then
-                    Dim persstam As DataRow
+                    Dim dr As DataRow
                     'den ene og eneste row trækkes ud.
-                    persstam = ds.Tables(0).Rows(0)
-                    Return persstam(0) = SagsNummer
+                    dr = ds.Tables(0).Rows(0)
+                    Return dr(0) = SagsNummer
                 Else
                     Return False
                 End If
@@ -222,7 +222,7 @@ Module SQLModule
             If Not IsNothing(mySqlConnection) Then mySqlConnection.Close()
             Return False
         Finally
-            mySqlDataAdapater = Nothing
+            mySqlDataAdapter = Nothing
             If Not IsNothing(mySqlConnection) Then mySqlConnection.Close()
         End Try
     End Function
@@ -236,7 +236,7 @@ Module SQLModule
         Dim ds As New DataSet
         Dim mySqlConnection As SqlClient.SqlConnection
         mySqlConnection = Nothing
-        Dim mySqlDataAdapater As New SqlClient.SqlDataAdapter
+        Dim mySqlDataAdapter As New SqlClient.SqlDataAdapter
 
         Try
             sqlCommand = "SELECT SagsNr from Krak_Status where SagsNr = @SagsNr"
@@ -250,15 +250,15 @@ Module SQLModule
 
             Dim mySqlCommand As New SqlClient.SqlCommand(sqlCommand, mySqlConnection)
             mySqlCommand.Parameters.AddWithValue("@SagsNr", If(SagsNummer, ""))
-            mySqlDataAdapater.SelectCommand = mySqlCommand
-            mySqlDataAdapater.Fill(ds)
+            mySqlDataAdapter.SelectCommand = mySqlCommand
+            mySqlDataAdapter.Fill(ds)
 
             If ds.Tables.Count = 1 Then
                 If ds.Tables(0).Rows.Count = 1 Then
-                    Dim persstam As DataRow
+                    Dim dr As DataRow
                     'den ene og eneste row trækkes ud.
-                    persstam = ds.Tables(0).Rows(0)
-                    Return persstam(0) = SagsNummer
+                    dr = ds.Tables(0).Rows(0)
+                    Return dr(0) = SagsNummer
                 Else
                     Return False
                 End If
@@ -270,7 +270,7 @@ Module SQLModule
             If Not IsNothing(mySqlConnection) Then mySqlConnection.Close()
             Return False
         Finally
-            mySqlDataAdapater = Nothing
+            mySqlDataAdapter = Nothing
             If Not IsNothing(mySqlConnection) Then mySqlConnection.Close()
         End Try
 

@@ -319,19 +319,19 @@ Public Class frmStatus
     ''' </summary>
     Public Function SaveServerConfigurationToDisk(ByRef mypath As String, ByRef mySettings As ServerConfiguration)
         Dim mySerializer As System.Xml.Serialization.XmlSerializer
-        Dim myFilesteam As System.IO.FileStream = Nothing
+        Dim myFilestream As System.IO.FileStream = Nothing
         Try
             ' Create an instance of the XmlSerializer specifying the type.
             mySerializer = New System.Xml.Serialization.XmlSerializer(GetType(ServerConfiguration))
 
-            myFilesteam = New System.IO.FileStream(mypath, IO.FileMode.Create)
-            mySerializer.Serialize(myFilesteam, mySettings)
-            myFilesteam.Close()
-            myFilesteam = Nothing
+            myFilestream = New System.IO.FileStream(mypath, IO.FileMode.Create)
+            mySerializer.Serialize(myFilestream, mySettings)
+            myFilestream.Close()
+            myFilestream = Nothing
             mySerializer = Nothing
             Return True
         Catch ex As Exception
-            If Not IsNothing(myFilesteam) Then myFilesteam.Close()
+            If Not IsNothing(myFilestream) Then myFilestream.Close()
             Return False
         End Try
 

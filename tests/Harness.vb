@@ -4,7 +4,8 @@ Imports System.Net.Sockets
 Imports System.Web.Script.Serialization
 Imports Xunit
 
-' The Krak service stand-in listens on the fixed port of 002's App.config, so no two tests run at once.
+' The Krak service stand-in listens on the fixed port of WindowsApplication1's App.config, so no two
+' tests run at once.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
